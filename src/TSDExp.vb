@@ -1005,6 +1005,7 @@ lExitXML3:
          ' merge because it does not start with "#".
          oFSO.WriteLine(sTsted1_0)
          oFSO.Close()
+         mErrText = ""
       End If
 
 lExitFunc:
