@@ -17,7 +17,7 @@ Public Class TSDExpTests
    <Fact>
    Public Sub StandardExportWritesTheReturnThatPassesTheSchema()
       Dim host As New Host()
-      host.Export(1, "tsd.xml")
+      Assert.Equal("RefreshCurrent", host.Export(1, "tsd.xml").Properties("Refresh"))
       Assert.Equal({Success}, host.Messages)
       Assert.Equal("10000001|2015|3|400.00|0|250.00|40.00|10.00|700.00", host.Values("tsd.xml", "regKood", "c108_Aasta", "c109_Kuu", "c110_Tm", "c114_TmEj", "c115_Sm", "c116_Tk", "c117_Kp", "c118_KohustKokku"))
       Dim person1 = "tsd_L1_0/aIsikList/tsd_L1_A_Isik[1]/"
@@ -73,9 +73,17 @@ Public Class TSDExpTests
    <Fact>
    Public Sub SeveralSelectedDocumentsExportOnlyTheFirst()
       Dim host As New Host()
-      host.Export(New Object() {1, 2}, "tsd.xml")
+      Assert.Null(host.Export(New Object() {1, 2}, "tsd.xml").Properties("Refresh"))
       Assert.Equal({Success}, host.Messages)
       Assert.Equal("3|400.00|38001010001", host.Values("tsd.xml", "c109_Kuu", "c110_Tm", "tsd_L1_0/aIsikList/tsd_L1_A_Isik/c1000_Kood"))
+   End Sub
+
+   <Fact>
+   Public Sub DocumentWithoutAnnexRowsLeavesTheirListsOut()
+      Dim host As New Host()
+      host.Export(2, "april.xml")
+      Assert.Equal({Success}, host.Messages)
+      Assert.Equal("4|165.00|||||", host.Values("april.xml", "c109_Kuu", "c118_KohustKokku", "tsd_Inf1_0/*", "tsd_L1_0/*", "tsd_L3_0/*", "tsd_L6_0/*", "tsd_L7_0"))
    End Sub
 
    <Fact>
@@ -126,6 +134,22 @@ Public Class TSDExpTests
       Assert.True(File.Exists(Path.Combine(host.Folder, "march.tsd.old")))
       Assert.Equal(0L, host.Sql("select count(*) from WPTSDL1_15 where IDWPTSD_15=@p0", 2))
       Assert.Equal(3L, host.Sql("select count(*) from WPTSDL1_15 where IDWPTSD_15=@p0", 1))
+   End Sub
+
+   <Fact>
+   Public Sub GroupMergeReadsOnlyTsdFilesAndTheirL1AndL2Lines()
+      Dim host As New Host()
+      host.SetOption("TSDExportType", "TSDGroup")
+      host.SetOption("TSDFolder", host.Folder)
+      Dim line = Join({"#l2", "37003030003", "Matti Virtanen", "FI", "120", "100", "1", "FI", "100", "0", "0", "0", "33", "0", "1.6", "0.8", "0", "20", "20"}, vbTab)
+      File.WriteAllText(Path.Combine(host.Folder, "a.TSD"), "note" & vbCrLf & "#X" & vbTab & "1" & vbCrLf & line & vbCrLf)
+      File.WriteAllText(Path.Combine(host.Folder, "b.txt"), line & vbCrLf)
+      host.Export(2, "april.xml")
+      Assert.Equal({Success}, host.Messages)
+      Assert.Equal("120.00|37003030003|", host.Values("april.xml", "c110_Tm", "tsd_L2_0/aIsikList/tsd_L2_A_Isik/c2000_Kood", "tsd_L2_0/aIsikList/tsd_L2_A_Isik[2]"))
+      ' The .old copy of a.TSD is there now, and copying onto it ends the next merge.
+      host.Export(2, "again.xml")
+      Assert.StartsWith(ExportError, host.Messages(1))
    End Sub
 
    <Fact>
