@@ -29,7 +29,7 @@ Public Class SAFConnect
    End Property
 
    ''' <summary>Rewrites only what MariaDB cannot read in the plug-in's statements.</summary>
-   Public Shared Function ToMariaDB(ByVal SQL As String) As String
+   Private Shared Function ToMariaDB(ByVal SQL As String) As String
       SQL = Regex.Replace(SQL, "\s+with\s*\(nolock\)", "", RegexOptions.IgnoreCase)
       SQL = Regex.Replace(SQL, "\bisnull\(", "ifnull(", RegexOptions.IgnoreCase)
       SQL = Regex.Replace(SQL, "([\w.]+)\+(N'[^']*')\+([\w.]+)", "concat($1,$2,$3)")
