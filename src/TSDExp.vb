@@ -212,10 +212,8 @@ Public Class TSDExp
                   Next
                   tSR.Close()
                   ' The source file is copied, not moved, so it stays in the folder and is read
-                  ' again on the next group export. File.Copy without overwrite throws when the
-                  ' ".old" file already exists, and that ends the export through the error
-                  ' handler.
-                  System.IO.File.Copy(sFile, sFile & ".old")
+                  ' again on the next group export. An existing ".old" file is overwritten.
+                  System.IO.File.Copy(sFile, sFile & ".old", True)
                End If
             Next
          End If
@@ -1025,10 +1023,14 @@ lExitCleanup:
          mSAFObj = Nothing
       End If
 
-      If ExportType = "TSDGroup" Then
+      If Not tSR Is Nothing Then tSR.Close()
+
+      If ExportType = "TSDGroup" And tWhere <> "" Then
          ' Rows merged from the files last only for this export. After every group export,
-         ' successful or not, they are deleted for document i2. Rows linked to a person are kept.
-         mSAFConnect.ExecuteSQL("delete from WPTSDL1_15 where IDWPTSD_15=" & i2 & " and IDWRPerson is null", SAFTypeLib.SQLExecuteEnum.ecPost)
+         ' successful or not, they are deleted from annexes 1 and 2 of every selected document.
+         ' Rows linked to a person are kept.
+         mSAFConnect.ExecuteSQL("delete from WPTSDL1_15 where IDWPTSD_15 in (select T.ID from WPTSD_15 T where " & tWhere & ") and IDWRPerson is null", SAFTypeLib.SQLExecuteEnum.ecPost)
+         mSAFConnect.ExecuteSQL("delete from WPTSDL2_15 where IDWPTSD_15 in (select T.ID from WPTSD_15 T where " & tWhere & ") and IDWRPerson is null", SAFTypeLib.SQLExecuteEnum.ecPost)
       End If
 
       ' Success means neither an explicit message nor a runtime error is pending.

@@ -134,6 +134,11 @@ Public Class TSDExpTests
       Assert.True(File.Exists(Path.Combine(host.Folder, "march.tsd.old")))
       Assert.Equal(0L, host.Sql("select count(*) from WPTSDL1_15 where IDWPTSD_15=@p0", 2))
       Assert.Equal(3L, host.Sql("select count(*) from WPTSDL1_15 where IDWPTSD_15=@p0", 1))
+      ' With both documents selected, the rows merged into each of them are deleted again.
+      host.Export({1, 2}, "both.xml")
+      Assert.Equal(Success, host.Messages(2))
+      Assert.Equal(0L, host.Sql("select count(*) from WPTSDL1_15 where IDWPTSD_15=@p0", 2))
+      Assert.Equal(3L, host.Sql("select count(*) from WPTSDL1_15 where IDWPTSD_15=@p0", 1))
    End Sub
 
    <Fact>
@@ -147,9 +152,16 @@ Public Class TSDExpTests
       host.Export(2, "april.xml")
       Assert.Equal({Success}, host.Messages)
       Assert.Equal("120.00|37003030003|", host.Values("april.xml", "c110_Tm", "tsd_L2_0/aIsikList/tsd_L2_A_Isik/c2000_Kood", "tsd_L2_0/aIsikList/tsd_L2_A_Isik[2]"))
-      ' The .old copy of a.TSD is there now, and copying onto it ends the next merge.
+      ' The .old copy of a.TSD is there now and is overwritten; the merged rows of the first export
+      ' are gone, so the totals are the same.
       host.Export(2, "again.xml")
-      Assert.StartsWith(ExportError, host.Messages(1))
+      Assert.Equal({Success, Success}, host.Messages)
+      Assert.Equal("120.00", host.Values("again.xml", "c110_Tm"))
+      ' A short line ends the merge before the head row is read; the rows merged so far are deleted.
+      File.WriteAllText(Path.Combine(host.Folder, "c.tsd"), Join({"#L1", "38001010001", "Mari Maasikas", "21", "500", "1", "EE", "500", "0", "0", "0", "0", "0", "0", "0", "0", "0", "50", "0", "0", "90"}, vbTab) & vbCrLf & "#L1" & vbTab & "1" & vbCrLf)
+      host.Export(2, "short.xml")
+      Assert.StartsWith(ExportError, host.Messages(2))
+      Assert.Equal(0L, host.Sql("select count(*) from WPTSDL1_15 where IDWPTSD_15=@p0", 2))
    End Sub
 
    <Fact>
