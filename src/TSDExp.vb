@@ -76,9 +76,9 @@ Public Class TSDExp
    ''' so callers get Nothing.
    ''' </summary>
    Private Function ISAFImportExportNET_ExportData(ByVal SAFObject As SAFTypeLib.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ExportData
-      Dim i2 As Integer
+      Dim docID As Integer
       Dim x As Integer
-      Dim xArray() As String
+      Dim lineFields() As String
       Dim lHasRecords As Boolean
       Dim NodeStr1 As System.Xml.XmlElement
       Dim NodeTrc As System.Xml.XmlElement
@@ -89,23 +89,23 @@ Public Class TSDExp
       Dim xmlRdrSettings As XmlReaderSettings
       Dim sFile As String
       Dim tSR As System.IO.StreamReader
-      Dim uValsTXT() As String
-      Dim sValsTXT As String
+      Dim fileLines() As String
+      Dim fileText As String
       Dim dateFrom As Date
-      Dim vb6VerOb4 As String
+      Dim fieldName As String
       Dim oFSO As System.IO.StreamWriter
       Dim x2 As Integer
       Dim x3 As Integer
       Dim x5 As Integer
-      Dim tAsut As String
-      Dim ILISIKI As String
-      Dim sTsted1 As String
-      Dim i10 As Integer
+      Dim tsdLine As String
+      Dim openPersonCode As String
+      Dim listType As String
+      Dim annexID As Integer
       Dim oCol As SAFTypeLib.ISAFField
       Dim oFlds As SAFTypeLib.ISAFFields
 
-      Dim sTsted1_0 As String = ""
-      Dim tFil1 As String
+      Dim tsdText As String = ""
+      Dim tsdPath As String
       Dim tAsutaja As String
 
 
@@ -151,32 +151,32 @@ Public Class TSDExp
       '-------
 
       If ExportType = "TSDGroup" Then
-         tFil1 = mSAFConnect.GetUserOption(mSAFConnect.UserID, "Wages", "TSDFolder", "", False)
-         If Not System.IO.Directory.Exists(tFil1) Then
+         tsdPath = mSAFConnect.GetUserOption(mSAFConnect.UserID, "Wages", "TSDFolder", "", False)
+         If Not System.IO.Directory.Exists(tsdPath) Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_FolderNotFound), SAFTypeLib.SAFMsgBoxStyle.vbOKOnly + SAFTypeLib.SAFMsgBoxStyle.vbExclamation)
             GoTo lExitFunc
          Else
-            For Each sFile In System.IO.Directory.GetFiles(tFil1)
+            For Each sFile In System.IO.Directory.GetFiles(tsdPath)
                ' Under Option Compare Text, "A.TSD" matches. "a.tsd.old" does not, so the copies
                ' made below are never merged.
                If Microsoft.VisualBasic.Right(sFile, 4) = ".tsd" Then
                   ' The encoding is taken from a byte order mark if present, otherwise UTF-8.
                   tSR = New System.IO.StreamReader(sFile, True)
-                  sValsTXT = tSR.ReadToEnd
+                  fileText = tSR.ReadToEnd
                   ' Lines are split on CRLF only. A file with bare LF breaks arrives as one line.
-                  uValsTXT = Split(sValsTXT, vbCrLf)
-                  x5 = UBound(uValsTXT)
+                  fileLines = Split(fileText, vbCrLf)
+                  x5 = UBound(fileLines)
                   For x2 = 0 To x5
-                     tAsut = Trim(uValsTXT(x2))
+                     tsdLine = Trim(fileLines(x2))
                      ' Lines that do not start with "#" after trimming are ignored, and so are
                      ' tags other than #L1 and #L2.
-                     If Left(tAsut, 1) = "#" Then
-                        xArray = Split(tAsut, vbTab)
+                     If Left(tsdLine, 1) = "#" Then
+                        lineFields = Split(tsdLine, vbTab)
                         ' An "#L1" line needs at least 21 tab-separated fields: the tag plus
-                        ' xArray(1) to xArray(20). An "#L2" line needs at least 19. A shorter line
+                        ' lineFields(1) to lineFields(20). An "#L2" line needs at least 19. A shorter line
                         ' raises an error that ends the export through lExitFunc. The tag
                         ' comparison ignores case.
-                        If xArray(0) = "#L1" Then
+                        If lineFields(0) = "#L1" Then
 
                            ' The insert runs once for each document matched by tWhere, so every
                            ' file line is copied into every selected document. For example, 3
@@ -187,22 +187,22 @@ Public Class TSDExp
                                                   "   , c1050, c1060_Smvm, c1070_TvpVah, c1080_KuumVah, c1090_KuumSuur" & vbCrLf &
                                                   "   , c1100_Sm, c1110_Kp, c1120_Tkvm, c1130_Tk, c1140_Ttk" & vbCrLf &
                                                   "   , c1160_610, c1160_620, c1160_630, c1160_640, c1170_Tm)" & vbCrLf &
-                                                  "select T.ID, N'" & SqlText(xArray(1)) & "', N'" & SqlText(xArray(2)) & "', N'" & SqlText(xArray(3)) & "', " & SqlNumber(xArray(4)) & ", " & SqlNumber(xArray(5)) & vbCrLf &
-                                                  "   , N'" & SqlText(xArray(6)) & "', " & SqlNumber(xArray(7)) & ", " & SqlNumber(xArray(8)) & ", " & SqlNumber(xArray(9)) & ", " & SqlNumber(xArray(10)) & vbCrLf &
-                                                  "   , " & SqlNumber(xArray(11)) & ", " & SqlNumber(xArray(12)) & ", " & SqlNumber(xArray(13)) & ", " & SqlNumber(xArray(14)) & ", " & SqlNumber(xArray(15)) & vbCrLf &
-                                                  "   , " & SqlNumber(xArray(16)) & ", " & SqlNumber(xArray(17)) & ", " & SqlNumber(xArray(18)) & ", " & SqlNumber(xArray(19)) & ", " & SqlNumber(xArray(20)) & vbCrLf &
+                                                  "select T.ID, N'" & SqlText(lineFields(1)) & "', N'" & SqlText(lineFields(2)) & "', N'" & SqlText(lineFields(3)) & "', " & SqlNumber(lineFields(4)) & ", " & SqlNumber(lineFields(5)) & vbCrLf &
+                                                  "   , N'" & SqlText(lineFields(6)) & "', " & SqlNumber(lineFields(7)) & ", " & SqlNumber(lineFields(8)) & ", " & SqlNumber(lineFields(9)) & ", " & SqlNumber(lineFields(10)) & vbCrLf &
+                                                  "   , " & SqlNumber(lineFields(11)) & ", " & SqlNumber(lineFields(12)) & ", " & SqlNumber(lineFields(13)) & ", " & SqlNumber(lineFields(14)) & ", " & SqlNumber(lineFields(15)) & vbCrLf &
+                                                  "   , " & SqlNumber(lineFields(16)) & ", " & SqlNumber(lineFields(17)) & ", " & SqlNumber(lineFields(18)) & ", " & SqlNumber(lineFields(19)) & ", " & SqlNumber(lineFields(20)) & vbCrLf &
                                                   "from WPTSD_15 T with (nolock)" & vbCrLf &
                                                   "where " & tWhere, SAFTypeLib.SQLExecuteEnum.ecPost)
 
-                        ElseIf xArray(0) = "#L2" Then
+                        ElseIf lineFields(0) = "#L2" Then
                            mSAFConnect.ExecuteSQL("insert into WPTSDL2_15 (IDWPTSD_15, c2000, c2010, c2020, c2030, c2040_Summa" & vbCrLf &
                                                   "   , c2050, c2060, c2070_Smvm, c2080_TvpVah, c2090_KuumVah" & vbCrLf &
                                                   "   , c2100_KuumSuur, c2110_Sm, c2120_Tkvm, c2130_Tk, c2140_Ttk" & vbCrLf &
                                                   "   , c2150_Tmvm, c2160_TmMaar, c2170_Tm)" & vbCrLf &
-                                                  "select T.ID, N'" & SqlText(xArray(1)) & "', N'" & SqlText(xArray(2)) & "', N'" & SqlText(xArray(3)) & "', N'" & SqlText(xArray(4)) & "', " & SqlNumber(xArray(5)) & vbCrLf &
-                                                  "   , " & SqlNumber(xArray(6)) & ", N'" & SqlText(xArray(7)) & "', " & SqlNumber(xArray(8)) & ", " & SqlNumber(xArray(9)) & ", " & SqlNumber(xArray(10)) & vbCrLf &
-                                                  "   , " & SqlNumber(xArray(11)) & ", " & SqlNumber(xArray(12)) & ", " & SqlNumber(xArray(13)) & ", " & SqlNumber(xArray(14)) & ", " & SqlNumber(xArray(15)) & vbCrLf &
-                                                  "   , " & SqlNumber(xArray(16)) & ", " & SqlNumber(xArray(17)) & ", " & SqlNumber(xArray(18)) & vbCrLf &
+                                                  "select T.ID, N'" & SqlText(lineFields(1)) & "', N'" & SqlText(lineFields(2)) & "', N'" & SqlText(lineFields(3)) & "', N'" & SqlText(lineFields(4)) & "', " & SqlNumber(lineFields(5)) & vbCrLf &
+                                                  "   , " & SqlNumber(lineFields(6)) & ", N'" & SqlText(lineFields(7)) & "', " & SqlNumber(lineFields(8)) & ", " & SqlNumber(lineFields(9)) & ", " & SqlNumber(lineFields(10)) & vbCrLf &
+                                                  "   , " & SqlNumber(lineFields(11)) & ", " & SqlNumber(lineFields(12)) & ", " & SqlNumber(lineFields(13)) & ", " & SqlNumber(lineFields(14)) & ", " & SqlNumber(lineFields(15)) & vbCrLf &
+                                                  "   , " & SqlNumber(lineFields(16)) & ", " & SqlNumber(lineFields(17)) & ", " & SqlNumber(lineFields(18)) & vbCrLf &
                                                   "from WPTSD_15 T with (nolock)" & vbCrLf &
                                                   "where " & tWhere, SAFTypeLib.SQLExecuteEnum.ecPost)
                         End If
@@ -257,10 +257,10 @@ Public Class TSDExp
 
       With mSAFObj
          ' Without a head row, the export stops with the generic error text. When several
-         ' documents were selected, only the first returned row is exported, and its ID (i2)
+         ' documents were selected, only the first returned row is exported, and its ID (docID)
          ' drives every annex query below.
          If .EOF Then GoTo lExitFunc
-         i2 = .Field("ID")
+         docID = .Field("ID")
          dateFrom = .Field("DocDate")
          AddDOMElement(NodeStr1, "regKood", .Field("RegNo"), 2)
          AddDOMElement(NodeStr1, "c108_Aasta", Year(dateFrom), 2)
@@ -322,12 +322,12 @@ Public Class TSDExp
             StartDOMElement(NodeIsik, NodeIsikList, "tsd_Inf1_1", 3)
             oFlds = .Fields
             For Each oCol In oFlds
-               vb6VerOb4 = oCol.Name
+               fieldName = oCol.Name
                ' The other columns go out under their query alias names, without a lookup in
                ' mXMLFields.
-               If vb6VerOb4 <> "ID" And vb6VerOb4 <> "c13080_Osatahtsus" Then
-                  If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                     AddDOMElement(NodeIsik, vb6VerOb4, .Field(vb6VerOb4), 4, (oCol.FType = SAFTypeLib.SAFDataType.sdtMoney))
+               If fieldName <> "ID" And fieldName <> "c13080_Osatahtsus" Then
+                  If Not IsEmptyValue(.Field(fieldName)) Then
+                     AddDOMElement(NodeIsik, fieldName, .Field(fieldName), 4, (oCol.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -354,7 +354,7 @@ Public Class TSDExp
       Dim NodeMvt As System.Xml.XmlElement
 
 
-      ILISIKI = ""
+      openPersonCode = ""
       mSAFObj = mSAFConnect.Parent.InitObject("select isnull(E.IdentityCode,L.c1000) as c1000_Kood, isnull(ltrim(E.FirstName+N' '+E.SurName),c1010) as c1010_Nimi" & vbCrLf &
                                               "   , case when isnull(I.Code,L.c1020)=N'' then N'10' else isnull(I.Code,L.c1020) end as c1020_ValiKood, L.c1030_Summa" & vbCrLf &
                                               "   , L.c1040 as c1040_OtMaar" & vbCrLf &
@@ -365,7 +365,7 @@ Public Class TSDExp
                                               "   left join WRPerson P with (nolock) on P.ID=L.IDWRPerson" & vbCrLf &
                                               "   left join EREmployee E with (nolock) on E.ID=P.IDEREmployee" & vbCrLf &
                                               "   left join WRIncome I with (nolock) on I.ID=L.IDWRIncome" & vbCrLf &
-                                              "where L.IDWPTSD_15=" & i2 & vbCrLf &
+                                              "where L.IDWPTSD_15=" & docID & vbCrLf &
                                               "order by isnull(E.IdentityCode,L.c1000), isnull(I.Code,L.c1020)")
       With mSAFObj
          If Not .EOF Then
@@ -382,14 +382,14 @@ Public Class TSDExp
             End If
             ' Each row of the text file starts with "#L1", followed by the columns in query order.
             ' This is the layout the group merge reads back. The select list must stay in the same
-            ' order as the insert into WPTSDL1_15: xArray(1) is c1000 and xArray(20) is c1170_Tm.
-            sTsted1_0 = sTsted1_0 & "#L1"
-            ' Rows arrive ordered by person code, so all rows of one person come together. ILISIKI
+            ' order as the insert into WPTSDL1_15: lineFields(1) is c1000 and lineFields(20) is c1170_Tm.
+            tsdText = tsdText & "#L1"
+            ' Rows arrive ordered by person code, so all rows of one person come together. openPersonCode
             ' holds the code of the person element that is open, and a new code closes it and
             ' opens the next. Under Option Compare Text, codes that differ only in case count as
             ' the same person.
-            If ILISIKI <> .Field("c1000_Kood") Then
-               If ILISIKI <> "" Then
+            If openPersonCode <> .Field("c1000_Kood") Then
+               If openPersonCode <> "" Then
                   ' The previous person is closed in reverse order of opening: vmList first, then
                   ' the person element. EndDOMElement clears both variables, and StartDOMElement
                   ' below sets them again.
@@ -401,22 +401,22 @@ Public Class TSDExp
                AddDOMElement(NodeVm, "c1010_Nimi", .Field("c1010_Nimi"), 4)
                StartDOMElement(NodeMvt, NodeVm, "vmList", 4)
 
-               ILISIKI = .Field("c1000_Kood")
+               openPersonCode = .Field("c1000_Kood")
             End If
 
             StartDOMElement(NodeRow, NodeMvt, "tsd_L1_A_Vm", 5)
 
             oFlds = .Fields
             For Each oCol In oFlds
-               vb6VerOb4 = oCol.Name
+               fieldName = oCol.Name
                ' Left out of the XML are memo columns, ID columns, names of 6 characters or fewer,
                ' SYS_FLAGS, the person code and name (already on the person element) and the C1160
                ' amounts (written as mvtList below).
-               If Not oCol.FType = SAFTypeLib.SAFDataType.sdtMemo And Left(vb6VerOb4, 2) <> "ID" And Len(vb6VerOb4) > 6 And vb6VerOb4 <> "SYS_FLAGS" And vb6VerOb4 <> "c1000_Kood" And vb6VerOb4 <> "c1010_Nimi" And Left(vb6VerOb4, 5) <> "C1160" Then
+               If Not oCol.FType = SAFTypeLib.SAFDataType.sdtMemo And Left(fieldName, 2) <> "ID" And Len(fieldName) > 6 And fieldName <> "SYS_FLAGS" And fieldName <> "c1000_Kood" And fieldName <> "c1010_Nimi" And Left(fieldName, 5) <> "C1160" Then
 
                   ' c1040_OtMaar is written only for income codes 10 to 13. For other codes it is
                   ' skipped in the XML but still goes to the text line.
-                  If vb6VerOb4 = "c1040_OtMaar" Then
+                  If fieldName = "c1040_OtMaar" Then
                      If .Field("c1020_ValiKood") = "10" Then
                      ElseIf .Field("c1020_ValiKood") = "11" Then
                      ElseIf .Field("c1020_ValiKood") = "12" Then
@@ -425,7 +425,7 @@ Public Class TSDExp
                         GoTo lExitNext
                      End If
                   End If
-                  If vb6VerOb4 = "c1050_RiikKood" Then
+                  If fieldName = "c1050_RiikKood" Then
                      ' The commas around both sides force a whole-code match. Code 12 finds
                      ' ",12,"; code 2 looks for ",2," and is skipped, even though "2" occurs
                      ' inside ",12,".
@@ -433,18 +433,18 @@ Public Class TSDExp
                         GoTo lExitNext
                      End If
                   End If
-                  If IsNumeric(.Field(vb6VerOb4)) Then
+                  If IsNumeric(.Field(fieldName)) Then
                      ' Zero numbers are skipped, except c1040_OtMaar and c1030_Summa. With
                      ' ForceNumericValue those two are written as "0" rather than as empty
                      ' elements.
-                     If .Field(vb6VerOb4) <> 0 Or vb6VerOb4 = "c1040_OtMaar" Or vb6VerOb4 = "c1030_Summa" Then
+                     If .Field(fieldName) <> 0 Or fieldName = "c1040_OtMaar" Or fieldName = "c1030_Summa" Then
                         ' A column name with no key in mXMLFields raises KeyNotFoundException,
                         ' which ends the export.
-                        AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 6, (oCol.FType = SAFTypeLib.SAFDataType.sdtMoney Or vb6VerOb4 = "c1040_OtMaar"))
+                        AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 6, (oCol.FType = SAFTypeLib.SAFDataType.sdtMoney Or fieldName = "c1040_OtMaar"))
                      End If
                   Else
-                     If .Field(vb6VerOb4) <> "" Then
-                        AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 6, (oCol.FType = SAFTypeLib.SAFDataType.sdtMoney Or vb6VerOb4 = "c1040_OtMaar"))
+                     If .Field(fieldName) <> "" Then
+                        AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 6, (oCol.FType = SAFTypeLib.SAFDataType.sdtMoney Or fieldName = "c1040_OtMaar"))
                      End If
                   End If
                End If
@@ -453,11 +453,11 @@ lExitNext:
                ' out of the XML still gets its tab-separated value, so every text row keeps its
                ' columns in the same positions.
                If ExportType = "TSDPersons" Then
-                  If oCol.FType <> SAFTypeLib.SAFDataType.sdtMemo And Left(vb6VerOb4, 2) <> "ID" And Len(vb6VerOb4) > 6 And vb6VerOb4 <> "SYS_FLAGS" Then
+                  If oCol.FType <> SAFTypeLib.SAFDataType.sdtMemo And Left(fieldName, 2) <> "ID" And Len(fieldName) > 6 And fieldName <> "SYS_FLAGS" Then
                      ' Commas in numbers become dots so that SqlNumber, which parses with the
                      ' invariant culture, accepts them when the file is merged back. Text columns
                      ' are written unchanged.
-                     sTsted1_0 = sTsted1_0 & vbTab & IIf(oCol.FType = SAFTypeLib.SAFDataType.sdtText, .Field(vb6VerOb4), Microsoft.VisualBasic.Replace(.Field(vb6VerOb4), ",", "."))
+                     tsdText = tsdText & vbTab & IIf(oCol.FType = SAFTypeLib.SAFDataType.sdtText, .Field(fieldName), Microsoft.VisualBasic.Replace(.Field(fieldName), ",", "."))
                   End If
                End If
             Next
@@ -479,16 +479,16 @@ lExitNext:
             End If
 
             EndDOMElement(NodeRow, 5)
-            sTsted1_0 = sTsted1_0 & vbCrLf
+            tsdText = tsdText & vbCrLf
             .NextRec()
          Loop
       End With
       mSAFObj = Nothing
 
 
-      ' The last person and the list are closed here. ILISIKI is empty only when there were no
+      ' The last person and the list are closed here. openPersonCode is empty only when there were no
       ' rows, and in that case the list was never opened.
-      If ILISIKI <> "" Then
+      If openPersonCode <> "" Then
          EndDOMElement(NodeMvt, 4)
          EndDOMElement(NodeVm, 3)
          EndDOMElement(NodeVmList, 2)
@@ -500,7 +500,7 @@ lExitNext:
       '-------------------------------------------------------------------------------------------------------------
 
       StartDOMElement(NodeL1_0, NodeStr1, "tsd_L2_0", 1)
-      ILISIKI = ""
+      openPersonCode = ""
       ' A blank c2030 becomes "120". For a row linked to a person, the person's data replaces the
       ' stored values. Rows are ordered by person code for the grouping, as in annex 1.
       mSAFObj = mSAFConnect.Parent.InitObject("select isnull(E.IdentityCode,L.c2000) as c2000_Kood, isnull(ltrim(E.FirstName+N' '+E.SurName),L.c2010) as c2010_Nimi" & vbCrLf &
@@ -511,7 +511,7 @@ lExitNext:
                                               "   left join WRPerson P with (nolock) on P.ID=L.IDWRPerson" & vbCrLf &
                                               "   left join EREmployee E with (nolock) on E.ID=P.IDEREmployee" & vbCrLf &
                                               "   left join WROECD O with (nolock) on O.ID=L.IDWROECD" & vbCrLf &
-                                              "where L.IDWPTSD_15=" & i2 & vbCrLf &
+                                              "where L.IDWPTSD_15=" & docID & vbCrLf &
                                               "order by isnull(E.IdentityCode,L.c2000), isnull(O.Code,L.c2030)")
 
       With mSAFObj
@@ -520,10 +520,10 @@ lExitNext:
          End If
          Do While Not .EOF
             ' "#L2" rows follow the same rule as annex 1. The query order must match the insert
-            ' into WPTSDL2_15, from xArray(1) = c2000 to xArray(18) = c2170_Tm.
-            sTsted1_0 = sTsted1_0 & "#L2"
-            If ILISIKI <> .Field("c2000_Kood") Then
-               If ILISIKI <> "" Then
+            ' into WPTSDL2_15, from lineFields(1) = c2000 to lineFields(18) = c2170_Tm.
+            tsdText = tsdText & "#L2"
+            If openPersonCode <> .Field("c2000_Kood") Then
+               If openPersonCode <> "" Then
                   EndDOMElement(NodeMvt, 4)
                   EndDOMElement(NodeVm, 3)
                End If
@@ -532,33 +532,33 @@ lExitNext:
                AddDOMElement(NodeVm, "c2010_Nimi", .Field("c2010_Nimi"), 4)
                StartDOMElement(NodeMvt, NodeVm, "vmList", 4)
 
-               ILISIKI = .Field("c2000_Kood")
+               openPersonCode = .Field("c2000_Kood")
             End If
 
             StartDOMElement(NodeRow, NodeMvt, "tsd_L2_A_Vm", 5)
 
             oFlds = .Fields
             For Each oCol In oFlds
-               vb6VerOb4 = oCol.Name
-               If Not oCol.FType = SAFTypeLib.SAFDataType.sdtMemo And Left(vb6VerOb4, 2) <> "ID" And Len(vb6VerOb4) > 6 And vb6VerOb4 <> "SYS_FLAGS" And Not vb6VerOb4 = "c2000_Kood" And Not vb6VerOb4 = "c2010_Nimi" Then
-                  If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                     AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 6, (oCol.FType = SAFTypeLib.SAFDataType.sdtMoney))
+               fieldName = oCol.Name
+               If Not oCol.FType = SAFTypeLib.SAFDataType.sdtMemo And Left(fieldName, 2) <> "ID" And Len(fieldName) > 6 And fieldName <> "SYS_FLAGS" And Not fieldName = "c2000_Kood" And Not fieldName = "c2010_Nimi" Then
+                  If Not IsEmptyValue(.Field(fieldName)) Then
+                     AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 6, (oCol.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
                If ExportType = "TSDPersons" Then
-                  If Not oCol.FType = SAFTypeLib.SAFDataType.sdtMemo And Left(vb6VerOb4, 2) <> "ID" And Len(vb6VerOb4) > 6 And vb6VerOb4 <> "SYS_FLAGS" Then
-                     sTsted1_0 = sTsted1_0 & vbTab & IIf(oCol.FType = SAFTypeLib.SAFDataType.sdtText, .Field(vb6VerOb4), Microsoft.VisualBasic.Replace(.Field(vb6VerOb4), ",", "."))
+                  If Not oCol.FType = SAFTypeLib.SAFDataType.sdtMemo And Left(fieldName, 2) <> "ID" And Len(fieldName) > 6 And fieldName <> "SYS_FLAGS" Then
+                     tsdText = tsdText & vbTab & IIf(oCol.FType = SAFTypeLib.SAFDataType.sdtText, .Field(fieldName), Microsoft.VisualBasic.Replace(.Field(fieldName), ",", "."))
                   End If
                End If
             Next
             EndDOMElement(NodeRow, 5)
-            sTsted1_0 = sTsted1_0 & vbCrLf
+            tsdText = tsdText & vbCrLf
             .NextRec()
          Loop
       End With
       mSAFObj = Nothing
 
-      If ILISIKI <> "" Then
+      If openPersonCode <> "" Then
          EndDOMElement(NodeMvt, 4)
          EndDOMElement(NodeVm, 3)
          EndDOMElement(NodeVmList, 2)
@@ -569,25 +569,25 @@ lExitNext:
 
       ' In TSDPersons mode, annexes 3 to 7, the save and the schema check are all skipped.
       ' FileName is never written in this mode; only the text file is produced.
-      If ExportType = "TSDPersons" Then GoTo lExitXML3
+      If ExportType = "TSDPersons" Then GoTo lExitXML
 
 
       StartDOMElement(NodeL1_0, NodeStr1, "tsd_L3_0", 1)
 
-      ' Only one header row is read. Its ID goes to i10 and selects the annex 3 child rows.
-      ' Without a header row, i10 keeps its default 0.
-      mSAFObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL3_15 L with (nolock) where L.IDWPTSD_15=" & i2, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
+      ' Only one header row is read. Its ID goes to annexID and selects the annex 3 child rows.
+      ' Without a header row, annexID keeps its default 0.
+      mSAFObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL3_15 L with (nolock) where L.IDWPTSD_15=" & docID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       With mSAFObj
          If Not .EOF Then
-            i10 = .Field("ID")
+            annexID = .Field("ID")
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
-               vb6VerOb4 = fld.Name
+               fieldName = fld.Name
                ' Left(name, 2) <> "ID" drops the ID column and every ID-prefixed key column,
                ' ignoring case.
-               If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                  If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                     AddDOMElement(NodeL1_0, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+               If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                  If Not IsEmptyValue(.Field(fieldName)) Then
+                     AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -603,7 +603,7 @@ lExitNext:
                                               "from WPTSDL3_2_15 L with (nolock)" & vbCrLf &
                                               "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
                                               "   inner join WRIncome I with (nolock) on I.ID=L.IDWRIncome" & vbCrLf &
-                                              "where L.IDWPTSDL3_15=" & i10 & vbCrLf &
+                                              "where L.IDWPTSDL3_15=" & annexID & vbCrLf &
                                               "order by L.ID")
       With mSAFObj
          If Not .EOF Then
@@ -613,10 +613,10 @@ lExitNext:
             StartDOMElement(NodeRow, NodeVmList, "tsd_L3_2_Tomava", 3)
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
-               vb6VerOb4 = fld.Name
-               If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                  If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                     AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+               fieldName = fld.Name
+               If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                  If Not IsEmptyValue(.Field(fieldName)) Then
+                     AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -634,31 +634,31 @@ lExitNext:
       mSAFObj = mSAFConnect.Parent.InitObject("select L.Type, C.RegNo, C.Name, L.c3x03_Kpv, L.c3x04" & vbCrLf &
                                               "from WPTSDL3_3_15 L with (nolock)" & vbCrLf &
                                               "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
-                                              "where L.IDWPTSDL3_15=" & i10 & vbCrLf &
+                                              "where L.IDWPTSDL3_15=" & annexID & vbCrLf &
                                               "order by L.Type")
       With mSAFObj
          Do While Not .EOF
-            ' sTsted1 starts as Nothing, which compares equal to "" here, so the first row always
+            ' listType starts as Nothing, which compares equal to "" here, so the first row always
             ' opens a list. Rows come ordered by Type, so each Type gets one list. For example,
             ' Type "B" gives tsd_L3_4_BList with tsd_L3_4_B rows holding c3501 to c3504.
-            If sTsted1 <> .Field("Type") Then
-               If sTsted1 <> "" Then EndDOMElement(NodeVmList, 2)
-               sTsted1 = .Field("Type")
-               StartDOMElement(NodeVmList, NodeL1_0, "tsd_L3_4_" & sTsted1 & "List", 2)
+            If listType <> .Field("Type") Then
+               If listType <> "" Then EndDOMElement(NodeVmList, 2)
+               listType = .Field("Type")
+               StartDOMElement(NodeVmList, NodeL1_0, "tsd_L3_4_" & listType & "List", 2)
             End If
-            StartDOMElement(NodeRow, NodeVmList, "tsd_L3_4_" & sTsted1, 3)
+            StartDOMElement(NodeRow, NodeVmList, "tsd_L3_4_" & listType, 3)
             ' A Type other than A, B or C gets a list and an empty row element.
-            If sTsted1 = "A" Then
+            If listType = "A" Then
                AddDOMElement(NodeRow, "c3401_Kood", .Field("RegNo"), 4)
                AddDOMElement(NodeRow, "c3402_Nimi", .Field("Name"), 4)
                AddDOMElement(NodeRow, "c3403_Kpv", .Field("c3x03_Kpv"), 4)
                AddDOMElement(NodeRow, "c3404_YV", .Field("c3x04"), 4, (.Fields("c3x04").FType = SAFTypeLib.SAFDataType.sdtMoney))
-            ElseIf sTsted1 = "B" Then
+            ElseIf listType = "B" Then
                AddDOMElement(NodeRow, "c3501_Kood", .Field("RegNo"), 4)
                AddDOMElement(NodeRow, "c3502_Nimi", .Field("Name"), 4)
                AddDOMElement(NodeRow, "c3503_Kpv", .Field("c3x03_Kpv"), 4)
                AddDOMElement(NodeRow, "c3504_YM", .Field("c3x04"), 4, (.Fields("c3x04").FType = SAFTypeLib.SAFDataType.sdtMoney))
-            ElseIf sTsted1 = "C" Then
+            ElseIf listType = "C" Then
                AddDOMElement(NodeRow, "c3601_Kood", .Field("RegNo"), 4)
                AddDOMElement(NodeRow, "c3602_Nimi", .Field("Name"), 4)
                AddDOMElement(NodeRow, "c3603_Kpv", .Field("c3x03_Kpv"), 4)
@@ -670,24 +670,24 @@ lExitNext:
       End With
       mSAFObj = Nothing
       ' Closes the list of the last Type, if any row was read.
-      If sTsted1 <> "" Then
+      If listType <> "" Then
          EndDOMElement(NodeVmList, 2)
       End If
       EndDOMElement(NodeL1_0, 1)
       '=== LISA 4 ================================================================================================ -----------------------------------------------------
       StartDOMElement(NodeL1_0, NodeStr1, "tsd_L4_0", 1)
 
-      mSAFObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL4_15 L with (nolock) where L.IDWPTSD_15=" & i2, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
+      mSAFObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL4_15 L with (nolock) where L.IDWPTSD_15=" & docID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       With mSAFObj
          ' Every annex 4 row is appended straight under tsd_L4_0 with no row element, so several
          ' rows repeat the same element names.
          Do While Not .EOF
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
-               vb6VerOb4 = fld.Name
-               If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                  If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                     AddDOMElement(NodeL1_0, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+               fieldName = fld.Name
+               If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                  If Not IsEmptyValue(.Field(fieldName)) Then
+                     AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -700,19 +700,19 @@ lExitNext:
       EndDOMElement(NodeL1_0, 1)
       StartDOMElement(NodeL1_0, NodeStr1, "tsd_L5_0", 1)
 
-      mSAFObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL5_15 L with (nolock) where L.IDWPTSD_15=" & i2, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
+      mSAFObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL5_15 L with (nolock) where L.IDWPTSD_15=" & docID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       With mSAFObj
          Do While Not .EOF
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
-               vb6VerOb4 = fld.Name
-               If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
+               fieldName = fld.Name
+               If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
                   ' Empty values are dropped, except c5100_KyKuluKuu and c5010_IKiKuu, which are
                   ' always written.
-                  If IsEmptyValue(.Field(vb6VerOb4)) Then
-                     If vb6VerOb4 <> "c5100_KyKuluKuu" And vb6VerOb4 <> "c5010_IKiKuu" Then GoTo lExitV5
+                  If IsEmptyValue(.Field(fieldName)) Then
+                     If fieldName <> "c5100_KyKuluKuu" And fieldName <> "c5010_IKiKuu" Then GoTo lExitV5
                   End If
-                  AddDOMElement(NodeL1_0, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                  AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
 lExitV5:
                End If
             Next
@@ -725,20 +725,20 @@ lExitV5:
       '=== LISA 6 ================================================================================================ -----------------------------------------------------
       EndDOMElement(NodeL1_0, 1)
       StartDOMElement(NodeL1_0, NodeStr1, "tsd_L6_0", 1)
-      ' i10 is reset so that, without an annex 6 header, the child queries use ID 0 instead of the
-      ' annex 3 header ID still held in i10.
-      i10 = 0
+      ' annexID is reset so that, without an annex 6 header, the child queries use ID 0 instead of the
+      ' annex 3 header ID still held in annexID.
+      annexID = 0
 
-      mSAFObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL6_15 L with (nolock) where L.IDWPTSD_15=" & i2, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
+      mSAFObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL6_15 L with (nolock) where L.IDWPTSD_15=" & docID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       With mSAFObj
          If Not .EOF Then
-            i10 = .Field("ID")
+            annexID = .Field("ID")
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
-               vb6VerOb4 = fld.Name
-               If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                  If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                     AddDOMElement(NodeL1_0, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+               fieldName = fld.Name
+               If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                  If Not IsEmptyValue(.Field(fieldName)) Then
+                     AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -747,7 +747,7 @@ lExitV5:
       mSAFObj = Nothing
 
 
-      mSAFObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL6_140_15 L with (nolock) where L.IDWPTSDL6_15=" & i10, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
+      mSAFObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL6_140_15 L with (nolock) where L.IDWPTSDL6_15=" & annexID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       With mSAFObj
          If Not .EOF Then
 
@@ -758,10 +758,10 @@ lExitV5:
 
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
-               vb6VerOb4 = fld.Name
-               If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                  If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                     AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+               fieldName = fld.Name
+               If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                  If Not IsEmptyValue(.Field(fieldName)) Then
+                     AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -777,7 +777,7 @@ lExitV5:
       mSAFObj = mSAFConnect.Parent.InitObject("select L.ID, C.RegNo as c6200_Kood, C.Name as c6210_Nimi, left(C.Country,2) as c6220_RiikKood, L.c6230_MSumma" & vbCrLf &
                                               "from WPTSDL6_200_15 L with (nolock)" & vbCrLf &
                                               "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
-                                              "where L.IDWPTSDL6_15=" & i10 & vbCrLf &
+                                              "where L.IDWPTSDL6_15=" & annexID & vbCrLf &
                                               "order by L.ID")
       With mSAFObj
          If Not .EOF Then
@@ -787,10 +787,10 @@ lExitV5:
             StartDOMElement(NodeRow, NodeVmList, "tsd_L6_2", 3)
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
-               vb6VerOb4 = fld.Name
-               If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                  If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                     AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+               fieldName = fld.Name
+               If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                  If Not IsEmptyValue(.Field(fieldName)) Then
+                     AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -805,19 +805,19 @@ lExitV5:
       EndDOMElement(NodeL1_0, 1)
 
       ' The annex 7 element is written only when a header row exists.
-      mSAFObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL7_15 L with (nolock) where L.IDWPTSD_15=" & i2, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
+      mSAFObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL7_15 L with (nolock) where L.IDWPTSD_15=" & docID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       If Not mSAFObj.EOF Then
          StartDOMElement(NodeL1_0, NodeStr1, "tsd_L7_0", 1)
-         i10 = 0
+         annexID = 0
          With mSAFObj
             If Not .EOF Then
-               i10 = .Field("ID")
+               annexID = .Field("ID")
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
-                  vb6VerOb4 = fld.Name
-                  If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                     If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                        AddDOMElement(NodeL1_0, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                  fieldName = fld.Name
+                  If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                     If Not IsEmptyValue(.Field(fieldName)) Then
+                        AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                      End If
                   End If
                Next
@@ -830,7 +830,7 @@ lExitV5:
                                                  "from WPTSDL7_100_15 L with (nolock)" & vbCrLf &
                                                  "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
                                                  "   inner join WROECD O with (nolock) on O.ID=L.IDWROECD" & vbCrLf &
-                                                 "where L.IDWPTSDL7_15=" & i10 & vbCrLf &
+                                                 "where L.IDWPTSDL7_15=" & annexID & vbCrLf &
                                                  "order by L.ID")
          With mSAFObj
             If Not .EOF Then
@@ -840,10 +840,10 @@ lExitV5:
                StartDOMElement(NodeRow, NodeVmList, "tsd_L7_1b", 3)
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
-                  vb6VerOb4 = fld.Name
-                  If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                     If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                        AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                  fieldName = fld.Name
+                  If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                     If Not IsEmptyValue(.Field(fieldName)) Then
+                        AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                      End If
                   End If
                Next
@@ -861,7 +861,7 @@ lExitV5:
                                                  "from WPTSDL7_200_15 L with (nolock)" & vbCrLf &
                                                  "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
                                                  "   inner join WROECD O with (nolock) on O.ID=L.IDWROECD" & vbCrLf &
-                                                 "where L.IDWPTSDL7_15=" & i10 & vbCrLf &
+                                                 "where L.IDWPTSDL7_15=" & annexID & vbCrLf &
                                                  "order by L.ID")
          With mSAFObj
             If Not .EOF Then
@@ -871,10 +871,10 @@ lExitV5:
                StartDOMElement(NodeRow, NodeVmList, "tsd_L7_2", 3)
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
-                  vb6VerOb4 = fld.Name
-                  If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                     If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                        AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                  fieldName = fld.Name
+                  If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                     If Not IsEmptyValue(.Field(fieldName)) Then
+                        AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                      End If
                   End If
                Next
@@ -902,10 +902,10 @@ lExitV5:
                StartDOMElement(NodeRow, NodeVmList, "tsd_L7_3", 3)
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
-                  vb6VerOb4 = fld.Name
-                  If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                     If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                        AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                  fieldName = fld.Name
+                  If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                     If Not IsEmptyValue(.Field(fieldName)) Then
+                        AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                      End If
                   End If
                Next
@@ -931,10 +931,10 @@ lExitV5:
                StartDOMElement(NodeRow, NodeVmList, "tsd_L7_4", 3)
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
-                  vb6VerOb4 = fld.Name
-                  If Left(vb6VerOb4, 2) <> "ID" And vb6VerOb4 <> "SYS_FLAGS" Then
-                     If Not IsEmptyValue(.Field(vb6VerOb4)) Then
-                        AddDOMElement(NodeRow, mXMLFields.Item(vb6VerOb4), .Field(vb6VerOb4), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                  fieldName = fld.Name
+                  If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
+                     If Not IsEmptyValue(.Field(fieldName)) Then
+                        AddDOMElement(NodeRow, mXMLFields.Item(fieldName), .Field(fieldName), 4, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                      End If
                   End If
                Next
@@ -984,24 +984,24 @@ lExitV5:
       End If
 
 
-lExitXML3:
+lExitXML:
 
       If ExportType = "TSDPersons" Then
          ' The last 4 characters are replaced, so FileName is expected to end in a dot and three
          ' letters. For example, "out\tsd.xml" becomes "out\tsd.tsd".
-         tFil1 = Left(FileName, Len(FileName) - 4) & ".tsd"
+         tsdPath = Left(FileName, Len(FileName) - 4) & ".tsd"
          ' From here errors do not jump away. Err.Description still carries any failure into the
          ' final message.
          On Error Resume Next
-         If System.IO.File.Exists(tFil1) Then
+         If System.IO.File.Exists(tsdPath) Then
             If mCallback.MsgBox(123, UIStrings.SStr(UIStrings.safStrings.msg_OverwriteFile), SAFTypeLib.SAFMsgBoxStyle.vbYesNo + SAFTypeLib.SAFMsgBoxStyle.vbQuestion) = SAFTypeLib.SAFMsgBoxResult.vbNo Then GoTo lExitFunc
          End If
          ' This overwrites any existing file. StreamWriter writes UTF-8, which the reader used by
          ' the merge reads by default.
-         oFSO = New System.IO.StreamWriter(tFil1, False)
+         oFSO = New System.IO.StreamWriter(tsdPath, False)
          ' WriteLine adds one more CRLF after the last row. The empty last line is skipped by the
          ' merge because it does not start with "#".
-         oFSO.WriteLine(sTsted1_0)
+         oFSO.WriteLine(tsdText)
          oFSO.Close()
          mErrText = ""
       End If
