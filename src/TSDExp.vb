@@ -80,10 +80,10 @@ Public Class TSDExp
       Dim x As Integer
       Dim lineFields() As String
       Dim lHasRecords As Boolean
-      Dim NodeStr1 As System.Xml.XmlElement
-      Dim NodeTrc As System.Xml.XmlElement
+      Dim NodeRoot As System.Xml.XmlElement
+      Dim NodeMvtList As System.Xml.XmlElement
       Dim NodeRow As System.Xml.XmlElement
-      Dim NodeRow3 As System.Xml.XmlElement
+      Dim NodeMvt As System.Xml.XmlElement
 
       Dim xmlRdr As XmlReader
       Dim xmlRdrSettings As XmlReaderSettings
@@ -93,7 +93,7 @@ Public Class TSDExp
       Dim fileText As String
       Dim dateFrom As Date
       Dim fieldName As String
-      Dim oFSO As System.IO.StreamWriter
+      Dim tsdWriter As System.IO.StreamWriter
       Dim x2 As Integer
       Dim x3 As Integer
       Dim x5 As Integer
@@ -252,8 +252,8 @@ Public Class TSDExp
                                               "           group by IDWPTSD_15) L2 on T.ID=L2.IDWPTSD_15" & vbCrLf &
                                               "where " & tWhere, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot Or SAFTypeLib.SAFRecordSetType.rsForwardOnly)
 
-      NodeStr1 = domOB.CreateElement("tsd_vorm")
-      domOB.AppendChild(NodeStr1)
+      NodeRoot = domOB.CreateElement("tsd_vorm")
+      domOB.AppendChild(NodeRoot)
 
       With mSAFObj
          ' Without a head row, the export stops with the generic error text. When several
@@ -262,31 +262,31 @@ Public Class TSDExp
          If .EOF Then GoTo lExitFunc
          docID = .Field("ID")
          dateFrom = .Field("DocDate")
-         AddDOMElement(NodeStr1, "regKood", .Field("RegNo"), 2)
-         AddDOMElement(NodeStr1, "c108_Aasta", Year(dateFrom), 2)
-         AddDOMElement(NodeStr1, "c109_Kuu", Month(dateFrom), 2)
-         AddDOMElement(NodeStr1, "laadimisViis", "P", 2)
-         AddDOMElement(NodeStr1, "vorm", "TSD", 2)
-         AddDOMElement(NodeStr1, "c110_Tm", .Field("c110_Tm"), 2, True)
-         AddDOMElement(NodeStr1, "c114_TmEj", .Field("c114_TmEj"), 2, True)
-         AddDOMElement(NodeStr1, "c115_Sm", .Field("c115_Sm"), 2, True)
-         AddDOMElement(NodeStr1, "c116_Tk", .Field("c116_Tk"), 2, True)
-         AddDOMElement(NodeStr1, "c117_Kp", .Field("c117_Kp"), 2, True)
+         AddDOMElement(NodeRoot, "regKood", .Field("RegNo"), 2)
+         AddDOMElement(NodeRoot, "c108_Aasta", Year(dateFrom), 2)
+         AddDOMElement(NodeRoot, "c109_Kuu", Month(dateFrom), 2)
+         AddDOMElement(NodeRoot, "laadimisViis", "P", 2)
+         AddDOMElement(NodeRoot, "vorm", "TSD", 2)
+         AddDOMElement(NodeRoot, "c110_Tm", .Field("c110_Tm"), 2, True)
+         AddDOMElement(NodeRoot, "c114_TmEj", .Field("c114_TmEj"), 2, True)
+         AddDOMElement(NodeRoot, "c115_Sm", .Field("c115_Sm"), 2, True)
+         AddDOMElement(NodeRoot, "c116_Tk", .Field("c116_Tk"), 2, True)
+         AddDOMElement(NodeRoot, "c117_Kp", .Field("c117_Kp"), 2, True)
          ' Sum of the five totals above, after merging. For example, 400 + 0 + 250 + 40 + 10 gives
          ' 700.
-         AddDOMElement(NodeStr1, "c118_KohustKokku", CDec(.Field("c110_Tm")) + CDec(.Field("c114_TmEj")) + CDec(.Field("c115_Sm")) + CDec(.Field("c116_Tk")) + CDec(.Field("c117_Kp")), 2, True)
+         AddDOMElement(NodeRoot, "c118_KohustKokku", CDec(.Field("c110_Tm")) + CDec(.Field("c114_TmEj")) + CDec(.Field("c115_Sm")) + CDec(.Field("c116_Tk")) + CDec(.Field("c117_Kp")), 2, True)
       End With
       mSAFObj = Nothing
 
       '=== LISA 1 ================================================================================================
       '***************************************************************************************************************
-      Dim NodeL1_0 As System.Xml.XmlElement
+      Dim NodeAnnex As System.Xml.XmlElement
       Dim NodeIsikList As System.Xml.XmlElement
-      Dim NodeVmList As System.Xml.XmlElement
+      Dim NodeList As System.Xml.XmlElement
 
       Dim NodeIsik As System.Xml.XmlElement
 
-      StartDOMElement(NodeL1_0, NodeStr1, "tsd_Inf1_0", 1)
+      StartDOMElement(NodeAnnex, NodeRoot, "tsd_Inf1_0", 1)
 
       ' Annex INF1 rows are chosen by the year and month of the document date, not by document ID.
       ' The ratio is sum(V9)/sum(V8) rounded to 7 places, for example 300/1200 = 0.2500000. nullif
@@ -312,8 +312,8 @@ Public Class TSDExp
          If Not .EOF Then
             ' The ratio is written once, from the first row. The Replace turns a comma decimal
             ' separator into a dot.
-            AddDOMElement(NodeL1_0, "c13080_Osatahtsus", Microsoft.VisualBasic.Replace(Vb6Format(.Field("c13080_Osatahtsus"), "0.0000000"), ",", "."), 2)
-            StartDOMElement(NodeIsikList, NodeL1_0, "tsd_Inf1_1List", 2)
+            AddDOMElement(NodeAnnex, "c13080_Osatahtsus", Microsoft.VisualBasic.Replace(Vb6Format(.Field("c13080_Osatahtsus"), "0.0000000"), ",", "."), 2)
+            StartDOMElement(NodeIsikList, NodeAnnex, "tsd_Inf1_1List", 2)
 
          End If
          Do While Not .EOF
@@ -339,19 +339,19 @@ Public Class TSDExp
       mSAFObj = Nothing
 
 
-      EndDOMElement(NodeL1_0, 1)
+      EndDOMElement(NodeAnnex, 1)
 
       '***************************************************************************************************************
       '-------------------------------------------------------------------------------------------------------------
 
 
-      StartDOMElement(NodeL1_0, NodeStr1, "tsd_L1_0", 1)
+      StartDOMElement(NodeAnnex, NodeRoot, "tsd_L1_0", 1)
 
       '=== LISA 1_A_0 ================================================================================================
       '***************************************************************************************************************
 
-      Dim NodeVm As System.Xml.XmlElement
-      Dim NodeMvt As System.Xml.XmlElement
+      Dim NodePerson As System.Xml.XmlElement
+      Dim NodeVmList As System.Xml.XmlElement
 
 
       openPersonCode = ""
@@ -369,7 +369,7 @@ Public Class TSDExp
                                               "order by isnull(E.IdentityCode,L.c1000), isnull(I.Code,L.c1020)")
       With mSAFObj
          If Not .EOF Then
-            StartDOMElement(NodeVmList, NodeL1_0, "aIsikList", 2)
+            StartDOMElement(NodeList, NodeAnnex, "aIsikList", 2)
          End If
          Do While Not .EOF
             ' A row without a person code stops the export with a message naming the person. Trim
@@ -393,18 +393,18 @@ Public Class TSDExp
                   ' The previous person is closed in reverse order of opening: vmList first, then
                   ' the person element. EndDOMElement clears both variables, and StartDOMElement
                   ' below sets them again.
-                  EndDOMElement(NodeMvt, 4)
-                  EndDOMElement(NodeVm, 3)
+                  EndDOMElement(NodeVmList, 4)
+                  EndDOMElement(NodePerson, 3)
                End If
-               StartDOMElement(NodeVm, NodeVmList, "tsd_L1_A_Isik", 3)
-               AddDOMElement(NodeVm, "c1000_Kood", .Field("c1000_Kood"), 4)
-               AddDOMElement(NodeVm, "c1010_Nimi", .Field("c1010_Nimi"), 4)
-               StartDOMElement(NodeMvt, NodeVm, "vmList", 4)
+               StartDOMElement(NodePerson, NodeList, "tsd_L1_A_Isik", 3)
+               AddDOMElement(NodePerson, "c1000_Kood", .Field("c1000_Kood"), 4)
+               AddDOMElement(NodePerson, "c1010_Nimi", .Field("c1010_Nimi"), 4)
+               StartDOMElement(NodeVmList, NodePerson, "vmList", 4)
 
                openPersonCode = .Field("c1000_Kood")
             End If
 
-            StartDOMElement(NodeRow, NodeMvt, "tsd_L1_A_Vm", 5)
+            StartDOMElement(NodeRow, NodeVmList, "tsd_L1_A_Vm", 5)
 
             oFlds = .Fields
             For Each oCol In oFlds
@@ -464,18 +464,18 @@ lExitNext:
 
             ' mvtList is written only when at least one of the four amounts is non-zero.
             If .Field("C1160_610") <> 0 Or .Field("C1160_620") <> 0 Or .Field("C1160_630") <> 0 Or .Field("C1160_640") <> 0 Then
-               StartDOMElement(NodeTrc, NodeRow, "mvtList", 6)
+               StartDOMElement(NodeMvtList, NodeRow, "mvtList", 6)
                ' x3 builds both the column name and the code. For example, x3 = 2 gives column
                ' C1160_620 and c1150_TuliKood "620".
                For x3 = 1 To 4
                   If .Field("C1160_6" & x3 & "0") <> 0 Then
-                     StartDOMElement(NodeRow3, NodeTrc, "tsd_L1_A_Mvt", 7)
-                     AddDOMElement(NodeRow3, "c1150_TuliKood", "6" & x3 & "0", 8)
-                     AddDOMElement(NodeRow3, "c1160_Summa", .Field("C1160_6" & x3 & "0"), 8, True)
-                     EndDOMElement(NodeRow3, 7)
+                     StartDOMElement(NodeMvt, NodeMvtList, "tsd_L1_A_Mvt", 7)
+                     AddDOMElement(NodeMvt, "c1150_TuliKood", "6" & x3 & "0", 8)
+                     AddDOMElement(NodeMvt, "c1160_Summa", .Field("C1160_6" & x3 & "0"), 8, True)
+                     EndDOMElement(NodeMvt, 7)
                   End If
                Next x3
-               EndDOMElement(NodeTrc, 6)
+               EndDOMElement(NodeMvtList, 6)
             End If
 
             EndDOMElement(NodeRow, 5)
@@ -489,17 +489,17 @@ lExitNext:
       ' The last person and the list are closed here. openPersonCode is empty only when there were no
       ' rows, and in that case the list was never opened.
       If openPersonCode <> "" Then
-         EndDOMElement(NodeMvt, 4)
-         EndDOMElement(NodeVm, 3)
-         EndDOMElement(NodeVmList, 2)
+         EndDOMElement(NodeVmList, 4)
+         EndDOMElement(NodePerson, 3)
+         EndDOMElement(NodeList, 2)
 
       End If
 
-      EndDOMElement(NodeL1_0, 1)
+      EndDOMElement(NodeAnnex, 1)
       '***************************************************************************************************************
       '-------------------------------------------------------------------------------------------------------------
 
-      StartDOMElement(NodeL1_0, NodeStr1, "tsd_L2_0", 1)
+      StartDOMElement(NodeAnnex, NodeRoot, "tsd_L2_0", 1)
       openPersonCode = ""
       ' A blank c2030 becomes "120". For a row linked to a person, the person's data replaces the
       ' stored values. Rows are ordered by person code for the grouping, as in annex 1.
@@ -516,7 +516,7 @@ lExitNext:
 
       With mSAFObj
          If Not .EOF Then
-            StartDOMElement(NodeVmList, NodeL1_0, "aIsikList", 2)
+            StartDOMElement(NodeList, NodeAnnex, "aIsikList", 2)
          End If
          Do While Not .EOF
             ' "#L2" rows follow the same rule as annex 1. The query order must match the insert
@@ -524,18 +524,18 @@ lExitNext:
             tsdText = tsdText & "#L2"
             If openPersonCode <> .Field("c2000_Kood") Then
                If openPersonCode <> "" Then
-                  EndDOMElement(NodeMvt, 4)
-                  EndDOMElement(NodeVm, 3)
+                  EndDOMElement(NodeVmList, 4)
+                  EndDOMElement(NodePerson, 3)
                End If
-               StartDOMElement(NodeVm, NodeVmList, "tsd_L2_A_Isik", 3)
-               AddDOMElement(NodeVm, "c2000_Kood", .Field("c2000_Kood"), 4)
-               AddDOMElement(NodeVm, "c2010_Nimi", .Field("c2010_Nimi"), 4)
-               StartDOMElement(NodeMvt, NodeVm, "vmList", 4)
+               StartDOMElement(NodePerson, NodeList, "tsd_L2_A_Isik", 3)
+               AddDOMElement(NodePerson, "c2000_Kood", .Field("c2000_Kood"), 4)
+               AddDOMElement(NodePerson, "c2010_Nimi", .Field("c2010_Nimi"), 4)
+               StartDOMElement(NodeVmList, NodePerson, "vmList", 4)
 
                openPersonCode = .Field("c2000_Kood")
             End If
 
-            StartDOMElement(NodeRow, NodeMvt, "tsd_L2_A_Vm", 5)
+            StartDOMElement(NodeRow, NodeVmList, "tsd_L2_A_Vm", 5)
 
             oFlds = .Fields
             For Each oCol In oFlds
@@ -559,20 +559,20 @@ lExitNext:
       mSAFObj = Nothing
 
       If openPersonCode <> "" Then
-         EndDOMElement(NodeMvt, 4)
-         EndDOMElement(NodeVm, 3)
-         EndDOMElement(NodeVmList, 2)
+         EndDOMElement(NodeVmList, 4)
+         EndDOMElement(NodePerson, 3)
+         EndDOMElement(NodeList, 2)
 
       End If
 
-      EndDOMElement(NodeL1_0, 1)
+      EndDOMElement(NodeAnnex, 1)
 
       ' In TSDPersons mode, annexes 3 to 7, the save and the schema check are all skipped.
       ' FileName is never written in this mode; only the text file is produced.
       If ExportType = "TSDPersons" Then GoTo lExitXML
 
 
-      StartDOMElement(NodeL1_0, NodeStr1, "tsd_L3_0", 1)
+      StartDOMElement(NodeAnnex, NodeRoot, "tsd_L3_0", 1)
 
       ' Only one header row is read. Its ID goes to annexID and selects the annex 3 child rows.
       ' Without a header row, annexID keeps its default 0.
@@ -587,7 +587,7 @@ lExitNext:
                ' ignoring case.
                If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
                   If Not IsEmptyValue(.Field(fieldName)) Then
-                     AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                     AddDOMElement(NodeAnnex, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -607,10 +607,10 @@ lExitNext:
                                               "order by L.ID")
       With mSAFObj
          If Not .EOF Then
-            StartDOMElement(NodeVmList, NodeL1_0, "tsd_L3_2_TomavaList", 2)
+            StartDOMElement(NodeList, NodeAnnex, "tsd_L3_2_TomavaList", 2)
          End If
          Do While Not .EOF
-            StartDOMElement(NodeRow, NodeVmList, "tsd_L3_2_Tomava", 3)
+            StartDOMElement(NodeRow, NodeList, "tsd_L3_2_Tomava", 3)
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
                fieldName = fld.Name
@@ -625,7 +625,7 @@ lExitNext:
          Loop
          ' The list was opened only when rows existed, and it is closed under the same condition.
          If mSAFObj.RecordCount > 0 Then
-            EndDOMElement(NodeVmList, 2)
+            EndDOMElement(NodeList, 2)
          End If
       End With
       mSAFObj = Nothing
@@ -642,11 +642,11 @@ lExitNext:
             ' opens a list. Rows come ordered by Type, so each Type gets one list. For example,
             ' Type "B" gives tsd_L3_4_BList with tsd_L3_4_B rows holding c3501 to c3504.
             If listType <> .Field("Type") Then
-               If listType <> "" Then EndDOMElement(NodeVmList, 2)
+               If listType <> "" Then EndDOMElement(NodeList, 2)
                listType = .Field("Type")
-               StartDOMElement(NodeVmList, NodeL1_0, "tsd_L3_4_" & listType & "List", 2)
+               StartDOMElement(NodeList, NodeAnnex, "tsd_L3_4_" & listType & "List", 2)
             End If
-            StartDOMElement(NodeRow, NodeVmList, "tsd_L3_4_" & listType, 3)
+            StartDOMElement(NodeRow, NodeList, "tsd_L3_4_" & listType, 3)
             ' A Type other than A, B or C gets a list and an empty row element.
             If listType = "A" Then
                AddDOMElement(NodeRow, "c3401_Kood", .Field("RegNo"), 4)
@@ -671,11 +671,11 @@ lExitNext:
       mSAFObj = Nothing
       ' Closes the list of the last Type, if any row was read.
       If listType <> "" Then
-         EndDOMElement(NodeVmList, 2)
+         EndDOMElement(NodeList, 2)
       End If
-      EndDOMElement(NodeL1_0, 1)
+      EndDOMElement(NodeAnnex, 1)
       '=== LISA 4 ================================================================================================ -----------------------------------------------------
-      StartDOMElement(NodeL1_0, NodeStr1, "tsd_L4_0", 1)
+      StartDOMElement(NodeAnnex, NodeRoot, "tsd_L4_0", 1)
 
       mSAFObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL4_15 L with (nolock) where L.IDWPTSD_15=" & docID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       With mSAFObj
@@ -687,7 +687,7 @@ lExitNext:
                fieldName = fld.Name
                If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
                   If Not IsEmptyValue(.Field(fieldName)) Then
-                     AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                     AddDOMElement(NodeAnnex, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -697,8 +697,8 @@ lExitNext:
       End With
       mSAFObj = Nothing
       '=== LISA 5 ================================================================================================ -----------------------------------------------------
-      EndDOMElement(NodeL1_0, 1)
-      StartDOMElement(NodeL1_0, NodeStr1, "tsd_L5_0", 1)
+      EndDOMElement(NodeAnnex, 1)
+      StartDOMElement(NodeAnnex, NodeRoot, "tsd_L5_0", 1)
 
       mSAFObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL5_15 L with (nolock) where L.IDWPTSD_15=" & docID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       With mSAFObj
@@ -712,7 +712,7 @@ lExitNext:
                   If IsEmptyValue(.Field(fieldName)) Then
                      If fieldName <> "c5100_KyKuluKuu" And fieldName <> "c5010_IKiKuu" Then GoTo lExitV5
                   End If
-                  AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                  AddDOMElement(NodeAnnex, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
 lExitV5:
                End If
             Next
@@ -723,8 +723,8 @@ lExitV5:
       mSAFObj = Nothing
 
       '=== LISA 6 ================================================================================================ -----------------------------------------------------
-      EndDOMElement(NodeL1_0, 1)
-      StartDOMElement(NodeL1_0, NodeStr1, "tsd_L6_0", 1)
+      EndDOMElement(NodeAnnex, 1)
+      StartDOMElement(NodeAnnex, NodeRoot, "tsd_L6_0", 1)
       ' annexID is reset so that, without an annex 6 header, the child queries use ID 0 instead of the
       ' annex 3 header ID still held in annexID.
       annexID = 0
@@ -738,7 +738,7 @@ lExitV5:
                fieldName = fld.Name
                If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
                   If Not IsEmptyValue(.Field(fieldName)) Then
-                     AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                     AddDOMElement(NodeAnnex, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                   End If
                End If
             Next
@@ -751,10 +751,10 @@ lExitV5:
       With mSAFObj
          If Not .EOF Then
 
-            StartDOMElement(NodeVmList, NodeL1_0, "tsd_L6_1List", 2)
+            StartDOMElement(NodeList, NodeAnnex, "tsd_L6_1List", 2)
          End If
          Do While Not .EOF
-            StartDOMElement(NodeRow, NodeVmList, "tsd_L6_1", 3)
+            StartDOMElement(NodeRow, NodeList, "tsd_L6_1", 3)
 
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
@@ -769,7 +769,7 @@ lExitV5:
             .NextRec()
          Loop
          If mSAFObj.RecordCount > 0 Then
-            EndDOMElement(NodeVmList, 2)
+            EndDOMElement(NodeList, 2)
          End If
       End With
       mSAFObj = Nothing
@@ -781,10 +781,10 @@ lExitV5:
                                               "order by L.ID")
       With mSAFObj
          If Not .EOF Then
-            StartDOMElement(NodeVmList, NodeL1_0, "tsd_L6_2List", 2)
+            StartDOMElement(NodeList, NodeAnnex, "tsd_L6_2List", 2)
          End If
          Do While Not .EOF
-            StartDOMElement(NodeRow, NodeVmList, "tsd_L6_2", 3)
+            StartDOMElement(NodeRow, NodeList, "tsd_L6_2", 3)
             Dim fld As SAFTypeLib.ISAFField
             For Each fld In .Fields
                fieldName = fld.Name
@@ -798,16 +798,16 @@ lExitV5:
             .NextRec()
          Loop
          If mSAFObj.RecordCount > 0 Then
-            EndDOMElement(NodeVmList, 2)
+            EndDOMElement(NodeList, 2)
          End If
       End With
       mSAFObj = Nothing
-      EndDOMElement(NodeL1_0, 1)
+      EndDOMElement(NodeAnnex, 1)
 
       ' The annex 7 element is written only when a header row exists.
       mSAFObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL7_15 L with (nolock) where L.IDWPTSD_15=" & docID, , , , SAFTypeLib.SAFRecordSetType.rsSnapshot)
       If Not mSAFObj.EOF Then
-         StartDOMElement(NodeL1_0, NodeStr1, "tsd_L7_0", 1)
+         StartDOMElement(NodeAnnex, NodeRoot, "tsd_L7_0", 1)
          annexID = 0
          With mSAFObj
             If Not .EOF Then
@@ -817,7 +817,7 @@ lExitV5:
                   fieldName = fld.Name
                   If Left(fieldName, 2) <> "ID" And fieldName <> "SYS_FLAGS" Then
                      If Not IsEmptyValue(.Field(fieldName)) Then
-                        AddDOMElement(NodeL1_0, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
+                        AddDOMElement(NodeAnnex, mXMLFields.Item(fieldName), .Field(fieldName), 2, (fld.FType = SAFTypeLib.SAFDataType.sdtMoney))
                      End If
                   End If
                Next
@@ -834,10 +834,10 @@ lExitV5:
                                                  "order by L.ID")
          With mSAFObj
             If Not .EOF Then
-               StartDOMElement(NodeVmList, NodeL1_0, "tsd_L7_1bList", 2)
+               StartDOMElement(NodeList, NodeAnnex, "tsd_L7_1bList", 2)
             End If
             Do While Not .EOF
-               StartDOMElement(NodeRow, NodeVmList, "tsd_L7_1b", 3)
+               StartDOMElement(NodeRow, NodeList, "tsd_L7_1b", 3)
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
                   fieldName = fld.Name
@@ -851,7 +851,7 @@ lExitV5:
                .NextRec()
             Loop
             If mSAFObj.RecordCount > 0 Then
-               EndDOMElement(NodeVmList, 2)
+               EndDOMElement(NodeList, 2)
             End If
          End With
          mSAFObj = Nothing
@@ -865,10 +865,10 @@ lExitV5:
                                                  "order by L.ID")
          With mSAFObj
             If Not .EOF Then
-               StartDOMElement(NodeVmList, NodeL1_0, "tsd_L7_2List", 2)
+               StartDOMElement(NodeList, NodeAnnex, "tsd_L7_2List", 2)
             End If
             Do While Not .EOF
-               StartDOMElement(NodeRow, NodeVmList, "tsd_L7_2", 3)
+               StartDOMElement(NodeRow, NodeList, "tsd_L7_2", 3)
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
                   fieldName = fld.Name
@@ -882,7 +882,7 @@ lExitV5:
                .NextRec()
             Loop
             If mSAFObj.RecordCount > 0 Then
-               EndDOMElement(NodeVmList, 2)
+               EndDOMElement(NodeList, 2)
             End If
          End With
          mSAFObj = Nothing
@@ -896,10 +896,10 @@ lExitV5:
                                                  "order by L.ID")
          With mSAFObj
             If Not .EOF Then
-               StartDOMElement(NodeVmList, NodeL1_0, "tsd_L7_3List", 2)
+               StartDOMElement(NodeList, NodeAnnex, "tsd_L7_3List", 2)
             End If
             Do While Not .EOF
-               StartDOMElement(NodeRow, NodeVmList, "tsd_L7_3", 3)
+               StartDOMElement(NodeRow, NodeList, "tsd_L7_3", 3)
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
                   fieldName = fld.Name
@@ -913,7 +913,7 @@ lExitV5:
                .NextRec()
             Loop
             If mSAFObj.RecordCount > 0 Then
-               EndDOMElement(NodeVmList, 2)
+               EndDOMElement(NodeList, 2)
             End If
          End With
          mSAFObj = Nothing
@@ -925,10 +925,10 @@ lExitV5:
                                                  "order by L.ID")
          With mSAFObj
             If Not .EOF Then
-               StartDOMElement(NodeVmList, NodeL1_0, "tsd_L7_4List", 2)
+               StartDOMElement(NodeList, NodeAnnex, "tsd_L7_4List", 2)
             End If
             Do While Not .EOF
-               StartDOMElement(NodeRow, NodeVmList, "tsd_L7_4", 3)
+               StartDOMElement(NodeRow, NodeList, "tsd_L7_4", 3)
                Dim fld As SAFTypeLib.ISAFField
                For Each fld In .Fields
                   fieldName = fld.Name
@@ -942,16 +942,16 @@ lExitV5:
                .NextRec()
             Loop
             If mSAFObj.RecordCount > 0 Then
-               EndDOMElement(NodeVmList, 2)
+               EndDOMElement(NodeList, 2)
             End If
          End With
          mSAFObj = Nothing
-         EndDOMElement(NodeL1_0, 1)
+         EndDOMElement(NodeAnnex, 1)
       End If
       '-----------------------------------------------------
 
-      NodeStr1.AppendChild(domOB.CreateTextNode(vbCrLf & vbTab))
-      NodeStr1.AppendChild(domOB.CreateTextNode(vbCrLf))
+      NodeRoot.AppendChild(domOB.CreateTextNode(vbCrLf & vbTab))
+      NodeRoot.AppendChild(domOB.CreateTextNode(vbCrLf))
 
       ' The file is saved before validation. It stays on disk even when validation finds errors;
       ' those errors are then reported instead of the success message.
@@ -998,11 +998,11 @@ lExitXML:
          End If
          ' This overwrites any existing file. StreamWriter writes UTF-8, which the reader used by
          ' the merge reads by default.
-         oFSO = New System.IO.StreamWriter(tsdPath, False)
+         tsdWriter = New System.IO.StreamWriter(tsdPath, False)
          ' WriteLine adds one more CRLF after the last row. The empty last line is skipped by the
          ' merge because it does not start with "#".
-         oFSO.WriteLine(tsdText)
-         oFSO.Close()
+         tsdWriter.WriteLine(tsdText)
+         tsdWriter.Close()
          mErrText = ""
       End If
 
@@ -1015,7 +1015,7 @@ lExitCleanup:
       ' object.
       Dim errDesc As String = Err.Description
       On Error Resume Next
-      NodeStr1 = Nothing
+      NodeRoot = Nothing
 
       domOB = Nothing
       If Not mSAFObj Is Nothing Then
@@ -1106,7 +1106,7 @@ lExitCleanup:
    ''' type.
    ''' </summary>
    Private Sub AddDOMElement(ByRef ParentNode As System.Xml.XmlElement, ByVal ElementName As String, ByVal ElementValue As Object, Optional TabNum As Integer = 0, Optional ForceNumericValue As Boolean = False)
-      Dim xmlElmBool As System.Xml.XmlElement
+      Dim xmlElm As System.Xml.XmlElement
 
       ' Any error while formatting or appending leaves this element out without telling the
       ' caller.
@@ -1142,11 +1142,11 @@ lExitCleanup:
       Else
          ParentNode.AppendChild(domOB.CreateTextNode(vbCrLf & New String(vbTab, TabNum)))
          'Lisame elemendi
-         xmlElmBool = domOB.CreateElement(ElementName)
+         xmlElm = domOB.CreateElement(ElementName)
          ' An empty value gives an element with no content.
-         If (ElementValue) <> "" Then xmlElmBool.InnerText = ElementValue
-         ParentNode.AppendChild(xmlElmBool)
-         xmlElmBool = Nothing
+         If (ElementValue) <> "" Then xmlElm.InnerText = ElementValue
+         ParentNode.AppendChild(xmlElm)
+         xmlElm = Nothing
       End If
 lExitError:
       Exit Sub
