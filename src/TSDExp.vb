@@ -96,7 +96,6 @@ Public Class TSDExp
       Dim tsdWriter As System.IO.StreamWriter
       Dim x2 As Integer
       Dim x3 As Integer
-      Dim x5 As Integer
       Dim tsdLine As String
       Dim openPersonCode As String
       Dim listType As String
@@ -106,7 +105,6 @@ Public Class TSDExp
 
       Dim tsdText As String = ""
       Dim tsdPath As String
-      Dim tAsutaja As String
 
 
       ' Every runtime error jumps to the cleanup, which reports mErrText together with
@@ -136,7 +134,7 @@ Public Class TSDExp
             tWhere = "T.ID in (" & Mid(tWhere, 2) & ")"
          ElseIf IsNumeric(Selection) Then
 
-            tWhere = "T.ID=" & CStr(Selection)
+            tWhere = "T.ID=" & Selection
             set_ParamsValue(mProperties, New String() {"Refresh"}, "RefreshCurrent")
          End If
       End If
@@ -165,8 +163,7 @@ Public Class TSDExp
                   fileText = tSR.ReadToEnd
                   ' Lines are split on CRLF only. A file with bare LF breaks arrives as one line.
                   fileLines = Split(fileText, vbCrLf)
-                  x5 = UBound(fileLines)
-                  For x2 = 0 To x5
+                  For x2 = 0 To UBound(fileLines)
                      tsdLine = Trim(fileLines(x2))
                      ' Lines that do not start with "#" after trimming are ignored, and so are
                      ' tags other than #L1 and #L2.
@@ -218,8 +215,6 @@ Public Class TSDExp
             Next
          End If
 
-         tAsutaja = ""
-
       End If
 
 
@@ -227,10 +222,7 @@ Public Class TSDExp
       domOB = New XmlDocument
       ' Save keeps the hand-inserted line-break and tab text nodes only while this is True.
       domOB.PreserveWhitespace = True
-      Dim xLine As XmlProcessingInstruction
-      xLine = domOB.CreateProcessingInstruction("xml", "version='1.0' encoding='UTF-8'")
-      domOB.AppendChild(xLine)
-      xLine = Nothing
+      domOB.AppendChild(domOB.CreateProcessingInstruction("xml", "version='1.0' encoding='UTF-8'"))
 
 
       'Head
@@ -1098,7 +1090,6 @@ lExitCleanup:
       xmlAtr = domOB.CreateAttribute(AttributeName)
       xmlAtr.Value = AttributeValue
       ParentNode.SetAttributeNode(xmlAtr)
-      xmlAtr = Nothing
    End Sub
 
    ''' <summary>
@@ -1146,7 +1137,6 @@ lExitCleanup:
          ' An empty value gives an element with no content.
          If (ElementValue) <> "" Then xmlElm.InnerText = ElementValue
          ParentNode.AppendChild(xmlElm)
-         xmlElm = Nothing
       End If
 lExitError:
       Exit Sub
